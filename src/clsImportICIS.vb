@@ -85,7 +85,7 @@ Public Class clsImportICIS
         End Get
         Set(ByVal value As String)
             ' A trailing separator is added so file names can be appended directly.
-            If UrlIsFTP() Then
+            If value.StartsWith("//") Then
                 If Not value.EndsWith("/") Then
                     value &= "/"
                 End If
@@ -242,7 +242,7 @@ Public Class clsImportICIS
                     Dim Basin As String = ""
                     Dim Huc8 As String = ""
                     Dim Reach As String = ""
-                    Basin = WaterBodyName
+                    ParseWaterbody(WaterBodyName, Reach, Basin)
                     'STATE HUC CODES TO WRDB HUC CODES
                     Select Case WaterBody
                         ' Two- to four-digit state basin codes are mapped to 12-digit HUC codes
