@@ -73,7 +73,7 @@ Namespace WRDB.DBProviders
                 Columns.Add(Column.ColumnName)
             Next
             DropTable(TableName)
-            If ExecuteNonQuery(String.Format("CREATE TABLE [{0}] ([{1}])", TableName, String.Join("],[", Columns))) = -2 Then Return False
+            If ExecuteNonQuery("CREATE TABLE [{0}] ([{1}])", TableName, String.Join("],[", Columns)) = -2 Then Return False
             Try
                 Using Trans As SqliteTransaction = Connection.BeginTransaction(), Cmd As SqliteCommand = InsertCommand(TableName, Columns)
                     For Each Row As DataRow In Table.Rows

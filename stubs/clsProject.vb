@@ -61,7 +61,7 @@ Namespace WRDB.Project
                 Case enumTableTypes.Data : Columns = "Station_ID TEXT, Date_Time DATETIME, PCode TEXT, Result REAL, RCode TEXT, " &
                     "LEW_Pct REAL, CCode TEXT, SCode TEXT, LCode TEXT, Validated BOOLEAN"
             End Select
-            DB.ExecuteNonQuery(String.Format("CREATE TABLE IF NOT EXISTS [{0}] ({1})", TableName, Columns))
+            DB.ExecuteNonQuery("CREATE TABLE IF NOT EXISTS [{0}] ({1})", TableName, Columns)
         End Sub
 
         ''' <summary>
