@@ -16,8 +16,8 @@ Public Class clsImportICIS
     Private WithEvents _Project As clsProject
 
     ''' <summary>
-    ''' Filled by ImportPCodes and read by ImportData. The key is parameter code plus limit unit,
-    ''' and the value is the code written to PCodes.
+    ''' Filled by ImportPCodes, which clears it first, and read by ImportData. The key is
+    ''' parameter code plus limit unit, and the value is the code written to PCodes.
     ''' </summary>
     Private dictPCodes As New Dictionary(Of String, String)
     ''' <summary>
@@ -119,7 +119,7 @@ Public Class clsImportICIS
         Dim ActualLength As Integer = 0
         Dim intProgress As Integer = 1
         Do
-            ActualLength += SR.ReadLine.Length + 2 ' + vbCrLf
+            ActualLength += Len(SR.ReadLine) + 2 ' + vbCrLf
             If SR.EndOfStream Then Exit Do
             intProgress += 1
         Loop While intProgress <= 100
@@ -394,6 +394,7 @@ Public Class clsImportICIS
                                           "State Code", "Limit Unit Short Desc", "Std. Concentration Unit Short Desc",
                                           "Std. Quantity Unit Short Desc"}
 
+            dictPCodes.Clear()
             csv = OpenCSV("PCodes")
             Dim strOutFile As String = clsProject.TempPath & "\PCodes.txt"
 
@@ -430,8 +431,7 @@ Public Class clsImportICIS
                         i += 1
                     Loop
                     ' The key is parameter code plus limit unit. A second row with the same pair
-                    ' makes Add throw. The dictionary is never cleared, so it lasts for the life
-                    ' of this instance.
+                    ' makes Add throw.
                     dictPCodes.Add(PCode & Limit_Val, NEWCODE)
 
                     SW.WriteLine(String.Format("{0}\t{1}\t{2}\t{3}", NEWCODE, ANAL_NAME, Limit_Val, TEST_METHOD).Replace("\t", vbTab))
@@ -592,6 +592,7 @@ Public Class clsImportICIS
             'STATISTICAL BASE CODES/ MONITORING LOCATION CODES
             For intFile As Integer = 0 To 1
                 ' Choose is 1-based, so intFile 0 reads SCodes and 1 reads LCodes.
+                If csv IsNot Nothing Then csv.Dispose()
                 csv = OpenCSV(CStr(Choose(intFile + 1, "SCodes", "LCodes")))
 
                 'DO FIELD NAMES MATCH HEADERS
@@ -670,6 +671,7 @@ Public Class clsImportICIS
             For Each file As String In My.Computer.FileSystem.GetFiles(_ImportURL, FileIO.SearchOption.SearchTopLevelOnly, strFileName)
 
                 Dim intNumRecords As Integer
+                If csv IsNot Nothing Then csv.Dispose()
                 csv = OpenCSV(IO.Path.GetFileNameWithoutExtension(file), intNumRecords)
 
                 'DO FIELD NAMES MATCH HEADERS
@@ -868,7 +870,7 @@ Public Class clsImportICIS
                     DBProviders.clsDB.enumDBType.OLEDB_Other
                     strWh = String.Format("CREATE TABLE {0} AS {1}", TmpTable, strSQL)
                 Case Else
-                    _Project.CreateTable(clsProject.enumTableTypes.Data, clsProject.TempData, _Project.DB.DatabaseType = DBProviders.clsDB.enumDBType.MSSQL_Server)
+                    _Project.CreateTable(clsProject.enumTableTypes.Data, TmpTable, _Project.DB.DatabaseType = DBProviders.clsDB.enumDBType.MSSQL_Server)
                     strWh = String.Format("INSERT INTO {0} {1}", TmpTable, strSQL)
             End Select
             '
@@ -914,6 +916,7 @@ Public Class clsImportICIS
                 '
                 'GET EACH ROW OF A GROUP BASED ON THE GROUP'S CRITERIA
                 For i As Integer = 0 To 11
+                    Dim MonthResult As Double = 0
                     For Each R As clsDataRecord In DR
                         If row.Item("PCode") = R.PCode AndAlso
                                 row.Item("CCode") = R.CCode AndAlso
@@ -923,6 +926,9 @@ Public Class clsImportICIS
                             ' Each matching record overwrites the month cell, so with several
                             ' records in one month only the last one scanned remains.
                             row.Item(MonthNames(i)) = R.RCode
+                            ' Total and Avg add the result itself, since a leading RCode such as
+                            ' "<" would make the cell text read as 0. A cell with no result adds 0.
+                            MonthResult = IIf(R.Result <> Single.MinValue, Math.Round(Val(R.Result), 2), 0)
                             ' The cell holds the RCode followed by the result rounded to two
                             ' places. For example, RCode "<" and result 0.456 give "<0.46".
                             If R.Result <> Single.MinValue Then row.Item(MonthNames(i)) = row.Item(MonthNames(i)) & Math.Round(Val(R.Result), 2)
@@ -967,7 +973,7 @@ Public Class clsImportICIS
                         End If
                     Next
                     If Not IsDBNull(row.Item(MonthNames(i))) Then
-                        _Total += Val(TestNull(row.Item(MonthNames(i)), 0))
+                        _Total += MonthResult
                         _Num += 1
                     End If
                 Next

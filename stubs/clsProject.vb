@@ -24,12 +24,6 @@ Namespace WRDB.Project
         ''' <summary>Starts the names of temporary tables.</summary>
         Public Shared TempPrefix As String = "Temp"
 
-        Public Shared ReadOnly Property TempData As String
-            Get
-                Return TempPrefix & "_Data"
-            End Get
-        End Property
-
         Public ReadOnly Property DB As clsDB
 
         Public Event Progress(ByRef DB As clsDB, ByVal Value As Integer, ByVal MaxValue As Integer, ByVal ProgressText As String)

@@ -154,8 +154,8 @@ Public Class ImportICISTests
         Assert.True(Import.ImportOnlyData())
         Assert.Equal({"OLD|2005-06-30", "GA0001234+001-0|2010-01-31"}, Rows("SELECT Station_ID, DATE(Date_Time) FROM Master ORDER BY Date_Time"))
 
-        Dim RebuildImport As New clsImportICIS(Project) With {.ImportURL = Folder, .Rebuild = True}
-        Assert.True(RebuildImport.ImportOnlyData())
+        Import.Rebuild = True
+        Assert.True(Import.ImportOnlyData())
         Assert.Equal({"GA0001234+001-0|2006-06-30", "GA0001234+001-0|2010-01-31"}, Rows("SELECT Station_ID, DATE(Date_Time) FROM Master ORDER BY Date_Time"))
     End Sub
 
@@ -170,7 +170,7 @@ Public Class ImportICISTests
         Assert.True(Import.ImportICIS())
         Assert.True(Import.OutputReportIcis("Master", "GA0001234", 2010))
 
-        Assert.Equal({"00530|Solids|mg/L|Effluent Gross|Composite|MONTHLY AVERAGE|12|<0.46|C||12|4|10|10||V||"},
+        Assert.Equal({"00530|Solids|mg/L|Effluent Gross|Composite|MONTHLY AVERAGE|12|<0.46|C||12.46|4.15|10|10||V||"},
                      Rows("SELECT PCode, Anal_Name, Units, LCode_Name, CCode_Name, SCode_Name, Jan, Feb, Mar, Apr, Total, Avg, Jan_Lmt, Mar_Lmt, Apr_Lmt, Jan_Viol, Feb_Viol, Apr_Viol FROM Temp_RptAnnual"))
     End Sub
 
