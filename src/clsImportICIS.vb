@@ -931,7 +931,7 @@ Public Class clsImportICIS
                             MonthResult = IIf(R.Result <> Single.MinValue, Math.Round(Val(R.Result), 2), 0)
                             ' The cell holds the RCode followed by the result rounded to two
                             ' places. For example, RCode "<" and result 0.456 give "<0.46".
-                            If R.Result <> Single.MinValue Then row.Item(MonthNames(i)) = row.Item(MonthNames(i)) & Math.Round(Val(R.Result), 2)
+                            If R.Result <> Single.MinValue Then row.Item(MonthNames(i)) = row.Item(MonthNames(i)) & MonthResult
                             If R.LEWPct <> Single.MinValue Then row.Item(MonthNames(i) & "_Lmt") = R.LEWPct
                             '
                             'CHECK FOR A VIOLATION
