@@ -30,7 +30,7 @@ Public Class clsImportICIS
 
     ''' <summary>
     ''' These are column positions in the Data_Limits files, 0 to 16, in the same order as their
-    ''' headers. Other imports use the first values only as column indexes 0 and 1.
+    ''' headers. ImportStations also uses the first three, as its file starts with the same columns.
     ''' </summary>
     Private Enum EnumData
         NPDES_ID '0
@@ -410,18 +410,17 @@ Public Class clsImportICIS
             SW.WriteLine("PCODE\tANAL_NAME\tUNITS\tTEST_METHOD".Replace("\t", vbTab))
             '
             Do While csv.ReadNextRecord
-                Dim PCode As String = csv(EnumData.NPDES_ID)
+                Dim PCode As String = csv(0)
                 If PCode <> "" Then
-                    Dim ANAL_NAME As String = csv(EnumData.Feature_ID)
+                    Dim ANAL_NAME As String = csv(1)
                     Dim TEST_METHOD As String = csv(3)
-                    Dim Limit_Val As String = csv(5)
-                    Dim UNITS As String = csv(6)
-                    Dim Conc_Val As String = csv(7)
+                    Dim Limit_Unit As String = csv(5)
+                    Dim Conc_Unit As String = csv(6)
                     Dim NEWCODE As String = PCode
                     ' When the limit unit differs from the standard concentration unit, the first
                     ' four characters of the limit unit are appended. For example, "00530" with
                     ' "lb/d" against "mg/L" becomes "00530_LB/D".
-                    If Limit_Val <> UNITS Then NEWCODE &= "_" & Left(Limit_Val, 4).ToUpper
+                    If Limit_Unit <> Conc_Unit Then NEWCODE &= "_" & Left(Limit_Unit, 4).ToUpper
                     Dim i As Integer = 2
                     ' While the generated code is already taken, its last character is replaced by
                     ' a counter. For example, "00530_LB/D" becomes "00530_LB/2", then
@@ -432,9 +431,9 @@ Public Class clsImportICIS
                     Loop
                     ' The key is parameter code plus limit unit. A second row with the same pair
                     ' makes Add throw.
-                    dictPCodes.Add(PCode & Limit_Val, NEWCODE)
+                    dictPCodes.Add(PCode & Limit_Unit, NEWCODE)
 
-                    SW.WriteLine(String.Format("{0}\t{1}\t{2}\t{3}", NEWCODE, ANAL_NAME, Limit_Val, TEST_METHOD).Replace("\t", vbTab))
+                    SW.WriteLine(String.Format("{0}\t{1}\t{2}\t{3}", NEWCODE, ANAL_NAME, Limit_Unit, TEST_METHOD).Replace("\t", vbTab))
                 End If
             Loop
 
@@ -683,40 +682,37 @@ Public Class clsImportICIS
                 Do While csv.ReadNextRecord
                     ' A row is kept only if it has an NPDES ID and either a DMR value or a NODI
                     ' code.
-                    If csv(0) <> "" And (csv(5) <> "" Or csv(7) <> "") Then
+                    If csv(EnumData.NPDES_ID) <> "" And (csv(EnumData.DMR_Value) <> "" Or csv(EnumData.NODI_Code) <> "") Then
                         ' The station ID format must match ImportStations, or data rows will not
                         ' link to their stations.
                         Dim StationID As String = String.Format("{0}{1}-{2}",
-                                                                csv(0),
-                                                                IIf(csv(1) = "", "", "+" & csv(1)),
-                                                                csv(2)
+                                                                csv(EnumData.NPDES_ID),
+                                                                IIf(csv(EnumData.Feature_ID) = "", "", "+" & csv(EnumData.Feature_ID)),
+                                                                csv(EnumData.Version_Num)
                                                                 )
-                        Dim PCode As String = csv(4)
-                        Dim UNITS As String = csv(9)
-                        Dim Conc_Val As String = csv(14)
-                        Dim Load_Val As String = csv(15)
-                        Dim Limit_Val As String = csv(16)
+                        Dim PCode As String = csv(EnumData.Parm_Code)
+                        Dim Limit_Unit As String = csv(EnumData.Limit_Unit)
                         ' The key is the parameter code plus the limit unit in column 14, the same
                         ' pair ImportPCodes stored. A pair that is not in the PCodes file throws
                         ' KeyNotFoundException and aborts the whole data import.
-                        Dim NEWCODE As String = dictPCodes.Item(PCode & Conc_Val)
-                        Dim LCode As String = csv(10)
+                        Dim NEWCODE As String = dictPCodes.Item(PCode & Limit_Unit)
+                        Dim CCode As String = csv(EnumData.Limit_Sample_Type)
                         ' A blank sample type becomes "UNK", which matches the row ImportCCodes
                         ' always writes.
-                        If String.IsNullOrEmpty(LCode) Then LCode = "UNK"
-                        Dim SCode As String = csv(11)
-                        Dim wbLoc As String = csv(12)
-                        Dim strQualifier As String = csv(6)
+                        If String.IsNullOrEmpty(CCode) Then CCode = "UNK"
+                        Dim SCode As String = csv(EnumData.Stat_Base_Code)
+                        Dim LCode As String = csv(EnumData.Mon_Loc_Code)
+                        Dim strQualifier As String = csv(EnumData.Qual_Code)
                         If strQualifier = "=" Then strQualifier = ""
                         ' When there is no DMR value, the NODI code is stored as the RCode. A
                         ' qualifier of "=" is stored as blank.
-                        If csv(5) = "" Then strQualifier = csv(7) 'NODI Code
+                        If csv(EnumData.DMR_Value) = "" Then strQualifier = csv(EnumData.NODI_Code)
 
                         ' Limit value (column 8) goes to LEW_PCT, sample type to CCODE,
                         ' statistical base to SCODE and monitoring location to LCODE. The annual
                         ' report depends on LEW_PCT holding the limit.
                         SW.WriteLine(String.Format("{0}\t{1}\t{2}\t{3}\t{4}\t{5}\t{6}\t{7}\t{8}\tTrue",
-                                                   StationID, csv(3), NEWCODE, csv(5), strQualifier, csv(8), LCode, SCode, wbLoc).Replace("\t", vbTab))
+                                                   StationID, csv(EnumData.End_Date), NEWCODE, csv(EnumData.DMR_Value), strQualifier, csv(EnumData.Limit_Value), CCode, SCode, LCode).Replace("\t", vbTab))
 
                     End If
                     RaiseEvent Progress(_Project.DB, CInt(csv.CurrentRecordIndex), intNumRecords, "Processing ICIS Data record " & (csv.CurrentRecordIndex + 1))
