@@ -152,7 +152,7 @@ Public Class clsImportICIS
             "TN", "TX", "UT", "VT", "VA", "", "WA", "WV", "WI", "WY"}
 
         Dim SW As StreamWriter = Nothing
-        Dim csv As csvReader = Nothing
+        Dim csv As CsvReader = Nothing
         Try
             Dim strHeaders() As String = {"NPDES ID", "Perm Feature ID", "Version Nmbr", "Permit Name",
                 "Perm Feature Desc", "Latitude in Decimal Degrees", "Longitude in Decimal Degrees",
@@ -169,7 +169,7 @@ Public Class clsImportICIS
             ' Headers are compared by position because fields are read by index below, so column
             ' order in the file matters as much as the names.
             For i As Integer = 0 To csv.FieldCount - 1
-                If oldHeaders(I) <> strHeaders(i) Then Throw New MissingFieldCsvException(String.Format("Invalid field name found in import file: {0}", oldHeaders(i)))
+                If oldHeaders(i) <> strHeaders(i) Then Throw New MissingFieldCsvException(String.Format("Invalid field name found in import file: {0}", oldHeaders(i)))
             Next
 
             SW = New StreamWriter(strOutFile)
@@ -310,7 +310,7 @@ Public Class clsImportICIS
                     ' so each station stays on one line with the right column count. The "\t"
                     ' placeholders are turned into tabs only after that, so this order must not be
                     ' reversed.
-                    Dim strLine3 As String = strLine2.Replace(vbTab, ChrW(32)).Replace(vbCr, ";").Replace(vbLf, "")
+                    Dim strLine3 As String = strLine2.Replace(vbTab, " ").Replace(vbCr, ";").Replace(vbLf, "")
                     SW.WriteLine(strLine3.Replace("\t", vbTab))
                 End If
                 RaiseEvent Progress(_Project.DB, CInt(csv.CurrentRecordIndex), intNumRecords, "Processing ICIS Station record " & (csv.CurrentRecordIndex + 1))
@@ -832,7 +832,7 @@ Public Class clsImportICIS
             Next
             '
             'GET THE ICIS DATA FOR THE SELECTED CRITERIA
-            Dim strLike As String = ""
+            Dim strYearFilter As String = ""
             Select Case _Project.DB.DatabaseType
                 Case DBProviders.clsDB.enumDBType.MSSQL_Server,
                     DBProviders.clsDB.enumDBType.MSSQL_ServerCE,
@@ -841,15 +841,15 @@ Public Class clsImportICIS
                     DBProviders.clsDB.enumDBType.ORACLE_ODP,
                     DBProviders.clsDB.enumDBType.ORACLE_Xe,
                     DBProviders.clsDB.enumDBType.ORACLE_Inst
-                    strLike = String.Format("YEAR(Date_Time)={0}", Year)
+                    strYearFilter = String.Format("YEAR(Date_Time)={0}", Year)
                 Case DBProviders.clsDB.enumDBType.SQLite
-                    strLike = String.Format("STRFTIME('%Y',Date_Time)='{0}'", Year)
+                    strYearFilter = String.Format("STRFTIME('%Y',Date_Time)='{0}'", Year)
                 Case Else
-                    strLike = String.Format("EXTRACT(YEAR from Date_Time)={0}", Year)
+                    strYearFilter = String.Format("EXTRACT(YEAR from Date_Time)={0}", Year)
             End Select
             ' LIKE with a trailing % matches the station ID as a prefix, so a bare permit ID
             ' selects all its features and versions. Single quotes are doubled.
-            strSQL = String.Format("SELECT * FROM {0} WHERE Station_ID LIKE '{1}%' AND {2} ORDER BY PCode, Date_Time", ActiveTableName, Replace(Station_ID, "'", "''"), strLike)
+            strSQL = String.Format("SELECT * FROM {0} WHERE Station_ID LIKE '{1}%' AND {2} ORDER BY PCode, Date_Time", ActiveTableName, Replace(Station_ID, "'", "''"), strYearFilter)
             ' A temporary table left from an earlier run is dropped first, so creating it does not
             ' fail.
             _Project.DB.DropTable(TmpTable)
@@ -932,40 +932,40 @@ Public Class clsImportICIS
                             '
                             'CHECK FOR A VIOLATION
                             Dim TestMeth As Integer = CInt(TestNull(row.Item("Test_Method"), 0))
-                            Dim RVal As String = ""
+                            Dim ViolFlag As String = ""
                             ' The ratio is result divided by limit. The LEWPct > 0 test keeps it
                             ' from dividing by zero. For example, result 12 against limit 10 gives
                             ' 1.2.
                             If R.Result <> Single.MinValue AndAlso R.LEWPct <> Single.MinValue AndAlso R.LEWPct > 0 Then
-                                Dim _Val As Double = CDbl(R.Result / R.LEWPct)
+                                Dim Ratio As Double = R.Result / R.LEWPct
                                 ' A statistical base whose description contains "MINIMUM" is a
                                 ' lower bound, so a ratio below 1 is a violation. Otherwise a
                                 ' ratio above 1 is.
                                 If CStr(TestNull(row.Item("SCode_Name"), "")).ToUpper.Contains("MINIMUM") Then
                                     'CHECK FOR MINIMUM VIOLATION
-                                    If _Val < 1 Then RVal = "V"
+                                    If Ratio < 1 Then ViolFlag = "V"
                                 Else
                                     'CHECK FOR MAXIMUM VIOLATION
-                                    If _Val > 1 Then RVal = "V"
+                                    If Ratio > 1 Then ViolFlag = "V"
                                     ' Parameter codes "00300" and "00400" are never given a
                                     ' toxicity flag.
                                     If Not (R.PCode = "00300" Or R.PCode = "00400") Then
                                         'CHECK FOR TOXIC VIOLATION
                                         'TOXICITY = V > LIMIT AND SCODE(MAXIMUM) = TEST_METHOD
-                                        Select Case TestMeth - 1
+                                        Select Case TestMeth
                                             ' With Test_Method 1 the toxicity flag needs a ratio
                                             ' of at least 1.4, and with 2 at least 1.2. "T"
                                             ' replaces "V" when set. Other Test_Method values
                                             ' leave the flag unchanged.
-                                            Case 0 : If _Val >= 1.4 Then RVal = "T"
-                                            Case 1 : If _Val >= 1.2 Then RVal = "T"
+                                            Case 1 : If Ratio >= 1.4 Then ViolFlag = "T"
+                                            Case 2 : If Ratio >= 1.2 Then ViolFlag = "T"
                                         End Select
                                     End If
                                 End If
                             End If
                             ' The flag is written for every matching record, so a later record
                             ' with no violation clears an earlier flag in the same month.
-                            row.Item(MonthNames(i) & "_Viol") = RVal
+                            row.Item(MonthNames(i) & "_Viol") = ViolFlag
                         End If
                     Next
                     If Not IsDBNull(row.Item(MonthNames(i))) Then
