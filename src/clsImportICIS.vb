@@ -137,8 +137,7 @@ Public Class clsImportICIS
         ' A fresh reader is opened because the first one was consumed by the estimate. hasHeaders
         ' True makes CsvReader take the header line itself. Quotes are escaped with '|', and the
         ' buffer is 50000 chars.
-        Dim csv As New CsvReader(SR, True, ","c, """"c, "|"c, Nothing, True, 50000)
-        Return csv
+        Return New CsvReader(SR, True, ","c, """"c, "|"c, Nothing, True, 50000)
     End Function
 
     Private Function ImportStations() As Boolean
@@ -891,8 +890,7 @@ Public Class clsImportICIS
             ' The query uses inner joins, so a group appears only if its PCode, CCode, LCode and
             ' SCode all have matching rows in PCodes, CCodes and Validation.
             Do While (RST IsNot Nothing) AndAlso RST.Read()
-                Dim objRow() As Object
-                ReDim objRow(RST.FieldCount - 1)
+                Dim objRow(RST.FieldCount - 1) As Object
                 RST.GetValues(objRow)
                 ' Values are added by position, so the SELECT DISTINCT column order must match the
                 ' first ten columns of rptTable.
