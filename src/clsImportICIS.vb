@@ -920,12 +920,15 @@ Public Class clsImportICIS
                             ' Each matching record overwrites the month cell, so with several
                             ' records in one month only the last one scanned remains.
                             row.Item(MonthNames(i)) = R.RCode
-                            ' Total and Avg add the result itself, since a leading RCode such as
-                            ' "<" would make the cell text read as 0. A cell with no result adds 0.
-                            MonthResult = IIf(R.Result <> Single.MinValue, Math.Round(Val(R.Result), 2), 0)
                             ' The cell holds the RCode followed by the result rounded to two
-                            ' places. For example, RCode "<" and result 0.456 give "<0.46".
-                            If R.Result <> Single.MinValue Then row.Item(MonthNames(i)) = row.Item(MonthNames(i)) & MonthResult
+                            ' places. For example, RCode "<" and result 0.456 give "<0.46". Total
+                            ' and Avg add that rounded result itself, since a leading RCode such as
+                            ' "<" would make the cell text read as 0. A cell with no result adds 0.
+                            MonthResult = 0
+                            If R.Result <> Single.MinValue Then
+                                MonthResult = Math.Round(Val(R.Result), 2)
+                                row.Item(MonthNames(i)) = row.Item(MonthNames(i)) & MonthResult
+                            End If
                             If R.LEWPct <> Single.MinValue Then row.Item(MonthNames(i) & "_Lmt") = R.LEWPct
                             '
                             'CHECK FOR A VIOLATION
