@@ -128,7 +128,7 @@ Public Class ImportICISTests
 
         ' A code and limit unit that PCodes.csv lacks aborts the data import.
         WriteCsv("Data_Limits08-11", DataHeader, Dmr("00530", "01/31/2010", "12", "10", LimitUnit:="kg/d"))
-        Assert.Throws(Of KeyNotFoundException)(Function() New clsImportICIS(Project) With {.ImportURL = Folder}.ImportOnlyData())
+        Assert.Throws(Of KeyNotFoundException)(Function() Import.ImportOnlyData())
     End Sub
 
     <Fact>
